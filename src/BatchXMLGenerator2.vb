@@ -221,6 +221,8 @@ Module BatchXMLGenerator2
         For Each oPage As XPPage In Pages
             ' A DocID of 0 marks a loose page.
             If oPage.DocID = DocumentID Then
+                iPageCount += 1
+                UpdateStatus()
                 Dim oPageElement As XmlElement = oXMLDoc.CreateElement("Page")
                 oPageElement.SetAttribute("ImportFileName", GetPageFileName(oPage.PageID, "" & oPage.Extension))
                 ' An original name is written only when the batch class enables it and the page
@@ -425,6 +427,10 @@ Module BatchXMLGenerator2
         Dim oDocumentsElement As XmlElement = oXMLDoc.CreateElement("Documents")
         For Each oKfxDoc As XPDocument In Documents
             If oKfxDoc.FolderID = FolderID Then
+                ' The page count restarts with each document, as in BatchXMLGenerator.
+                iDocumentCount += 1
+                iPageCount = 0
+                UpdateStatus()
                 Dim oDocumentElement As XmlElement = oXMLDoc.CreateElement("Document")
                 ' The form type attribute is omitted when the document has no form type name.
                 If oKfxDoc.FormTypeName <> "" Then oDocumentElement.SetAttribute("FormTypeName", oKfxDoc.FormTypeName)

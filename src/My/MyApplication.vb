@@ -158,6 +158,7 @@ Partial Friend Class MyApplication
         My.Application.Log.DefaultFileLogWriter.CustomLocation = My.Computer.FileSystem.SpecialDirectories.MyDocuments
         My.Application.Log.DefaultFileLogWriter.BaseFileName = "KC Batch Removal And Export Utility"
         My.Application.Log.DefaultFileLogWriter.LogFileCreationSchedule = Logging.LogFileCreationScheduleOption.Weekly
+        My.Application.Log.DefaultFileLogWriter.AutoFlush = True
 
         _KofaxCaptureWorkspace = New KfxWorkspace()
 

@@ -1,0 +1,58 @@
+Public Class FindAndSelectTests
+    Inherits ProgramTest
+
+    <Fact>
+    Public Sub Select_ChecksBatchesUnderAllLogicAndAnyLogic_AndLeavesTheListWhenEveryCriterionIsBlank()
+        NewCatalog()
+        OnWindowThread(Sub()
+                           Dim oForm As MainForm = Program.Forms.MainForm
+                           oForm.Show()
+                           oForm.btnFindAndSelect.PerformClick()
+                           Dim oFind As FindAndSelect = Program.Forms.FindAndSelect
+                           Assert.True(oFind.Visible)
+                           oFind.txtBatchName.Text = " WEEK "
+                           oFind.cboQueue.Text = "Validation"
+                           oFind.cboBatchClass.Text = "Correspondence"
+                           AnswerNextMessageBox("Yes")
+                           oFind.btnFind.PerformClick()
+                           Assert.Equal("3", CheckedBatchIDs(oForm))
+
+                           oFind.rdoOr.Checked = True
+                           AnswerNextMessageBox("Yes")
+                           oFind.btnFind.PerformClick()
+                           Assert.Equal("1,3,30", CheckedBatchIDs(oForm))
+
+                           oFind.txtBatchName.Text = ""
+                           oFind.cboQueue.Text = ""
+                           oFind.cboBatchClass.Text = ""
+                           AnswerNextMessageBox("No")
+                           oFind.btnFind.PerformClick()
+                           Assert.Equal("1,3,30", CheckedBatchIDs(oForm))
+                           oFind.Close()
+                           oForm.Close()
+                       End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub FindAndSelect_FollowsTheBatchList_AndIsLockedWhileAnExportRuns()
+        NewCatalog()
+        OnWindowThread(Sub()
+                           Dim oForm As MainForm = Program.Forms.MainForm
+                           oForm.Show()
+                           oForm.btnFindAndSelect.PerformClick()
+                           Dim oFind As FindAndSelect = Program.Forms.FindAndSelect
+                           Execute(Path.Combine(ServerPath, "ACSystem.db"), "UPDATE Batch SET Queue = 'Release' WHERE BatchID = 2;")
+                           oForm.btnRefresh.PerformClick()
+                           Assert.Equal({"", "Validation", "Release", "Export"}, oFind.cboQueue.Items.Cast(Of String)())
+
+                           oForm.txtBackupToFolder.Text = ServerPath
+                           oForm.ListView1.Items(0).Checked = True
+                           oForm.btnExport.PerformClick()
+                           Assert.False(oFind.btnFind.Enabled)
+                           WaitFor(Function() oForm.btnExport.Enabled)
+                           Assert.True(oFind.btnFind.Enabled)
+                           oFind.Close()
+                           oForm.Close()
+                       End Sub)
+    End Sub
+End Class
