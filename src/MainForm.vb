@@ -26,6 +26,7 @@ Public Class MainForm
         AddHandler BackgroundWorker1.RunWorkerCompleted, AddressOf BackgroundWorker1_RunWorkerCompleted
     End Sub
 
+    ' The shared worker outlives this window, so its handlers go with it.
     Private Sub MainForm_FormClosed(ByVal sender As System.Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
         RemoveHandler BackgroundWorker1.DoWork, AddressOf BackgroundWorker1_DoWork
         RemoveHandler BackgroundWorker1.ProgressChanged, AddressOf BackgroundWorker1_ProgressChanged

@@ -18,7 +18,7 @@ End Class
 
 ''' <summary>
 ''' Makes each test's catalog from stubs/catalog.sql, points the capture system's registry key at it,
-''' and runs window steps on a thread of their own, as the program runs them on its window thread.
+''' and runs window steps on a window thread, as the program does.
 ''' </summary>
 Friend Module TestCatalog
     Friend ReadOnly TestFolder As String = Path.GetDirectoryName(GetType(TestCatalog).Assembly.Location)
@@ -28,7 +28,7 @@ Friend Module TestCatalog
 
     ''' <summary>
     ''' A new catalog with the sample and sSQL's rows, the registry set for it, and the program's
-    ''' cached connections, settings and export options forgotten.
+    ''' cached connections and settings forgotten.
     ''' </summary>
     Friend Sub NewCatalog(Optional ByVal sSQL As String = "", Optional ByVal iBatchStorageOption As Integer = 1)
         ServerPath = Path.Combine(Path.GetTempPath(), "kc-tests", Guid.NewGuid().ToString("N"))
@@ -38,23 +38,16 @@ Friend Module TestCatalog
         SetRegistry("BatchStorageOption", iBatchStorageOption)
         SetRegistry("IsDBMSOracle", 0)
         SetRegistry("IsDBMSIbmDb2", 0)
-        ForgetState()
+        _BatchCatConnection = Nothing
+        _BatchDatabaseConnection = Nothing
+        _IsBatchInSQLSet = False
+        _BatchDBFolder = Nothing
     End Sub
 
     Friend Sub SetRegistry(ByVal sName As String, ByVal oValue As Object)
         Using oKey As RegistryKey = Registry.LocalMachine.CreateSubKey("SOFTWARE\Kofax Image Products\Ascent Capture\3.0")
             oKey.SetValue(sName, oValue)
         End Using
-    End Sub
-
-    Private Sub ForgetState()
-        _BatchCatConnection = Nothing
-        _BatchDatabaseConnection = Nothing
-        _IsBatchInSQLSet = False
-        _BatchDBFolder = Nothing
-        bSpecifyCredentials = False
-        bUnreleasedOnly = False
-        sBackupToFolder = ServerPath
     End Sub
 
     Friend Sub Execute(ByVal sFileName As String, ByVal sSQL As String)
@@ -114,6 +107,7 @@ Friend Module TestCatalog
         oThread.IsBackground = True
         oThread.SetApartmentState(ApartmentState.STA)
         oThread.Start()
+        ' Once the thread has taken a first, empty step, its context is made.
         oSteps.Add(Sub() Return)
         SpinWait.SpinUntil(Function() oSteps.Count = 0)
         Return oSteps
