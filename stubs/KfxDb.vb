@@ -37,6 +37,13 @@ Namespace Kofax.KfxDb
                 Return objRegKey.GetValue(sName)
             End Using
         End Function
+
+        ''' <summary>
+        ''' Reads one DWORD of the key; an unset one reads as 0.
+        ''' </summary>
+        Friend Function GetDWord(ByVal sName As String) As Integer
+            Return CInt(If(GetValue(sName), 0))
+        End Function
     End Module
 
     Public Class KfxWorkspace
@@ -59,26 +66,26 @@ Namespace Kofax.KfxDb
 
     ''' <summary>
     ''' The DWORDs BatchStorageOption (0 for file storage, else SQL storage), IsDBMSOracle and
-    ''' IsDBMSIbmDb2; an unset one reads as 0.
+    ''' IsDBMSIbmDb2.
     ''' </summary>
     Public Class KfxConfig
         Public Property Password As String
 
         Public ReadOnly Property BatchStorageOption As Integer
             Get
-                Return CInt(If(GetValue("BatchStorageOption"), 0))
+                Return GetDWord("BatchStorageOption")
             End Get
         End Property
 
         Public ReadOnly Property IsDBMSOracle As Boolean
             Get
-                Return CInt(If(GetValue("IsDBMSOracle"), 0)) <> 0
+                Return GetDWord("IsDBMSOracle") <> 0
             End Get
         End Property
 
         Public ReadOnly Property IsDBMSIbmDb2 As Boolean
             Get
-                Return CInt(If(GetValue("IsDBMSIbmDb2"), 0)) <> 0
+                Return GetDWord("IsDBMSIbmDb2") <> 0
             End Get
         End Property
     End Class
