@@ -23,7 +23,7 @@ Public Class MainFormTests
     <Fact>
     Public Sub Export_WritesEachCheckedBatchOnTheWorker_WithTheWindowsOptionsAndProgress()
         NewCatalog()
-        Assert.Equal("Exporting Document 0, Page 1", Export({"1", "30"}, True))
+        Export({"1", "30"}, True, "Exporting Document 0, Page 1")
         Dim oBatch1 As XmlDocument = LoadXml("00000001.xml")
         Assert.Equal("Invoices 2026-11-02", oBatch1.SelectSingleNode("/ImportSession/Batches/Batch/@Name").Value)
         Assert.Equal("operator", oBatch1.SelectSingleNode("/ImportSession/@UserID").Value)

@@ -12,6 +12,7 @@ Imports Mono.Data.Sqlite
 Public MustInherit Class ProgramTest
     Protected Sub New()
         SetRegistry("exepath", StandInFolder)
+        OnWindowThread(AddressOf MakeWindowContext)
         Assert.NotNull(Program.Application)
     End Sub
 End Class
@@ -90,16 +91,11 @@ Friend Module TestCatalog
         If oError IsNot Nothing Then Runtime.ExceptionServices.ExceptionDispatchInfo.Capture(oError).Throw()
     End Sub
 
-    ''' <summary>
-    ''' Mono's Windows Forms posts a worker's reports from any thread to the thread that made the
-    ''' first WindowsFormsSynchronizationContext, so the window thread makes it before any test runs.
-    ''' </summary>
     Private ReadOnly WindowThreadSteps As Concurrent.BlockingCollection(Of Action) = StartWindowThread()
 
     Private Function StartWindowThread() As Concurrent.BlockingCollection(Of Action)
         Dim oSteps As New Concurrent.BlockingCollection(Of Action)
         Dim oThread As New Thread(Sub()
-                                      SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
                                       For Each oStep As Action In oSteps.GetConsumingEnumerable()
                                           oStep()
                                       Next
@@ -107,11 +103,18 @@ Friend Module TestCatalog
         oThread.IsBackground = True
         oThread.SetApartmentState(ApartmentState.STA)
         oThread.Start()
-        ' Once the thread has taken a first, empty step, its context is made.
-        oSteps.Add(Sub() Return)
-        SpinWait.SpinUntil(Function() oSteps.Count = 0)
         Return oSteps
     End Function
+
+    ''' <summary>
+    ''' Mono's Windows Forms posts a worker's reports from any thread to the thread that made the
+    ''' first WindowsFormsSynchronizationContext, so the window thread makes it before any test runs.
+    ''' </summary>
+    Friend Sub MakeWindowContext()
+        If Not TypeOf SynchronizationContext.Current Is WindowsFormsSynchronizationContext Then
+            SynchronizationContext.SetSynchronizationContext(New WindowsFormsSynchronizationContext())
+        End If
+    End Sub
 
     ''' <summary>
     ''' Handles this thread's window messages until bDone holds, for 30 seconds at most.
@@ -146,10 +149,10 @@ Friend Module TestCatalog
 
     ''' <summary>
     ''' Checks the given batches in MainForm, sets the options and presses Export, then waits for the
-    ''' worker to finish; returns the status bar's text.
+    ''' worker to finish and, where sLastProgress is given, for the status bar to show it: a
+    ''' worker's last report can be handled after its end.
     ''' </summary>
-    Friend Function Export(ByVal sBatchIDs As String(), Optional ByVal bCredentialsAndUnreleasedOnly As Boolean = False) As String
-        Dim sStatus As String = Nothing
+    Friend Sub Export(ByVal sBatchIDs As String(), Optional ByVal bCredentialsAndUnreleasedOnly As Boolean = False, Optional ByVal sLastProgress As String = Nothing)
         OnWindowThread(Sub()
                            Dim oForm As MainForm = Program.Forms.MainForm
                            oForm.Show()
@@ -164,11 +167,10 @@ Friend Module TestCatalog
                            oForm.btnExport.PerformClick()
                            Assert.False(oForm.btnExport.Enabled)
                            WaitFor(Function() oForm.btnExport.Enabled)
-                           sStatus = oForm.ToolStripStatusLabel1.Text
+                           If sLastProgress IsNot Nothing Then WaitFor(Function() oForm.ToolStripStatusLabel1.Text = sLastProgress)
                            oForm.Close()
                        End Sub)
-        Return sStatus
-    End Function
+    End Sub
 
     Friend Function LoadXml(ByVal sFileName As String) As XmlDocument
         Dim oXml As New XmlDocument
