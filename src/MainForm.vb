@@ -39,8 +39,6 @@ Public Class MainForm
     ''' </summary>
     Private Sub LoadBatchList()
         My.Application.LogFuncEntry("LoadBatchList")
-        ' Startup keeps the catalog connection without opening it.
-        If Not My.Application.BatchCatConnection.IsOpen() Then My.Application.BatchCatConnection.Open()
 
         Me.ListView1.Items.Clear()
         Dim oDataReader As IKfxDataReader = My.Application.BatchCatConnection.GetDataReader("SELECT Batch.BatchID, Batch.Name, Batch.Queue, Batch.Status, BatchDef.Name FROM Batch LEFT JOIN BatchDef ON Batch.BatchDefID = BatchDef.BatchDefID ORDER BY Batch.BatchID;")

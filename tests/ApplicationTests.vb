@@ -56,6 +56,10 @@ Public Class ApplicationTests
         File.Delete(Path.Combine(ServerPath, "ACSystem.db"))
         Dim iBefore As Integer = CriticalLogEntries()
         OnWindowThread(Sub() Global.KC_Batch_Removal_and_Export_Utility.My.MyApplication.Main(New String() {}), True)
+        ' The program fails in its startup, before it runs a message loop, so Mono's Windows Forms posts
+        ' its quit to the first window thread, the tests' own: that thread takes it in here, where a
+        ' process of the program's own would have ended.
+        OnWindowThread(AddressOf Application.DoEvents)
         ' Each earlier run's application in this process logs it too, so the count can grow by more than one.
         Assert.True(CriticalLogEntries() > iBefore)
     End Sub
@@ -88,8 +92,16 @@ Public Class ApplicationTests
     End Sub
 
     <Fact>
-    Public Sub TheCaptureSystemsAssembly_IsLoadedFromTheRegistrysExepathFolder()
+    Public Sub TheCaptureSystemsAssembly_IsLoadedFromTheRegistrysExepathFolder_AndOneNotThereIsLeftUnresolved()
         Assert.Equal(StandInFolder, Path.GetDirectoryName(GetType(Kofax.KfxDb.KfxWorkspace).Assembly.Location))
+        ' Another resolver, after the program's, gets the requests for assemblies that are not in that folder.
+        Dim oResolver As ResolveEventHandler = Function(sender, args) If(args.Name = "Elsewhere", GetType(ProgramTest).Assembly, Nothing)
+        AddHandler AppDomain.CurrentDomain.AssemblyResolve, oResolver
+        Try
+            Assert.Same(GetType(ProgramTest).Assembly, Reflection.Assembly.Load("Elsewhere"))
+        Finally
+            RemoveHandler AppDomain.CurrentDomain.AssemblyResolve, oResolver
+        End Try
     End Sub
 
     <Fact>

@@ -4,8 +4,6 @@ Public Class MainFormTests
     <Fact>
     Public Sub Load_ListsEveryBatchInItsColumns_AndRefreshReloadsItAndRaisesUpdatedBatchList()
         NewCatalog()
-        ' Startup keeps the catalog connection unopened.
-        Program.Application.BatchCatConnection = Program.Application.KofaxCaptureWorkspace.GetACSystemConnection()
         OnWindowThread(Sub()
                            Dim oForm As MainForm = Program.Forms.MainForm
                            Dim iUpdates As Integer = 0

@@ -164,6 +164,7 @@ Partial Friend Class MyApplication
 
         _KofaxCaptureWorkspace.Password = "YOUR_WORKSPACE_PASSWORD"
         _BatchCatConnection = KofaxCaptureWorkspace.GetACSystemConnection()
+        _BatchCatConnection.Open()
     End Sub
 
     Private Sub MyApplication_UnhandledException(sender As Object, e As ApplicationServices.UnhandledExceptionEventArgs) Handles Me.UnhandledException
@@ -178,8 +179,11 @@ Partial Friend Class MyApplication
         End Using
 
         ' Only the simple name before the first comma is used, so a request for "Kofax.KfxDb,
-        ' Version=…" loads Kofax.KfxDb.dll from the "exepath" folder.
-        Return System.Reflection.Assembly.LoadFrom(Path.Combine(strKofaxInstallDir, args.Name.Split(","c)(0) & ".dll"))
+        ' Version=…" loads Kofax.KfxDb.dll from the "exepath" folder. An assembly that is not there
+        ' is left to the normal resolution.
+        Dim strAssemblyFile As String = Path.Combine(strKofaxInstallDir, args.Name.Split(","c)(0) & ".dll")
+        If Not File.Exists(strAssemblyFile) Then Return Nothing
+        Return System.Reflection.Assembly.LoadFrom(strAssemblyFile)
     End Function
 End Class
 End Namespace
