@@ -466,7 +466,7 @@ Module BatchXMLGenerator
 
         GetFoldersElement = oXMLDoc.CreateElement("Folders")
 
-        DBR = DBConn.GetDataReader("SELECT BatchFolder.FolderID, FolderDef.Name " & "FROM BatchFolder INNER JOIN FolderDef ON BatchFolder.FolderDefID = FolderDef.FolderDefID " & "WHERE (BatchFolder.BatchID=" & CurrentBatchID & ") AND (BatchFolder.ParentFolderID" & IIf(FolderID = 0, " IS NULL", "=" & FolderID) & ") " & "ORDER BY BatchFolder.FolderID, BatchFolder.OrderNumber;")
+        DBR = DBConn.GetDataReader("SELECT BatchFolder.FolderID, FolderDef.Name " & "FROM BatchFolder INNER JOIN FolderDef ON BatchFolder.FolderDefID = FolderDef.FolderDefID " & "WHERE (BatchFolder.BatchID=" & CurrentBatchID & ") AND (BatchFolder.ParentFolderID" & IIf(FolderID = 0, " IS NULL", "=" & FolderID) & ") " & "ORDER BY BatchFolder.OrderNumber, BatchFolder.FolderID;")
 
         ' Folder rows are buffered and the reader is closed before recursing, for the same reason
         ' as in GetDocumentsElement.

@@ -334,8 +334,8 @@ Module BatchXMLGenerator2
 
         Dim oDataReader As IKfxDataReader = DBConn.GetDataReader("SELECT BatchField.Value, IndexField.Name, BatchFieldLong.ValueExt, BatchField.DocID, BatchField.FolderID FROM (BatchField INNER JOIN IndexField ON BatchField.IndexFieldID = IndexField.IndexFieldID) LEFT JOIN BatchFieldLong ON BatchField.BatchFieldID = BatchFieldLong.BatchFieldID WHERE (BatchField.BatchID=" & CurrentBatchID & ") AND (IndexField.TableDefID Is Null) ORDER BY IndexField.DisplayOrder;")
         ' The inner loop consumes every row, and the Finally always closes the reader, including
-        ' when an error is rethrown.
-        While oDataReader.IsEOF = False
+        ' when an error is rethrown or there is no row.
+        Do
             Try
                 While oDataReader.IsEOF = False
                     Dim oIndexField As New XPIndexField
@@ -369,7 +369,7 @@ Module BatchXMLGenerator2
             Finally
                 oDataReader.CloseReader()
             End Try
-        End While
+        Loop While oDataReader.IsEOF = False
         oDataReader = Nothing
     End Sub
 
