@@ -333,43 +333,41 @@ Module BatchXMLGenerator2
         IndexFields.Clear()
 
         Dim oDataReader As IKfxDataReader = DBConn.GetDataReader("SELECT BatchField.Value, IndexField.Name, BatchFieldLong.ValueExt, BatchField.DocID, BatchField.FolderID FROM (BatchField INNER JOIN IndexField ON BatchField.IndexFieldID = IndexField.IndexFieldID) LEFT JOIN BatchFieldLong ON BatchField.BatchFieldID = BatchFieldLong.BatchFieldID WHERE (BatchField.BatchID=" & CurrentBatchID & ") AND (IndexField.TableDefID Is Null) ORDER BY IndexField.DisplayOrder;")
-        ' The inner loop consumes every row, and the Finally always closes the reader, including
-        ' when an error is rethrown or there is no row.
-        Do
-            Try
-                While oDataReader.IsEOF = False
-                    Dim oIndexField As New XPIndexField
+        ' The loop consumes every row, and the Finally always closes the reader, including when an
+        ' error is rethrown or there is no row.
+        Try
+            While oDataReader.IsEOF = False
+                Dim oIndexField As New XPIndexField
+                Try
+                    oIndexField.Name = oDataReader.GetFieldValue(1).ToString()
+                    Dim sValue As String
                     Try
-                        oIndexField.Name = oDataReader.GetFieldValue(1).ToString()
-                        Dim sValue As String
-                        Try
-                            sValue = oDataReader.GetFieldValue(0).ToString()
-                            ' Long values are stored split: the base column plus an extension from
-                            ' the left-joined long table. If the extension cannot be read, the
-                            ' base value alone is kept.
-                            Try : sValue &= oDataReader.GetFieldValue(2).ToString() : Catch ex As Exception : End Try
-                            oIndexField.Value = sValue
-                        Catch
-                            oIndexField.Value = ""
-                        End Try
-                        Try : oIndexField.DocumentID = Integer.Parse(oDataReader.GetFieldValue(3).ToString()) : Catch ex As Exception : End Try
-                        Try : oIndexField.FolderID = Integer.Parse(oDataReader.GetFieldValue(4).ToString()) : Catch ex As Exception : End Try
-                        IndexFields.Add(oIndexField)
-                    Catch ex As Exception
-                        ' Any failure on a row aborts the read. The cause is kept as the inner
-                        ' exception, and the reader still advances in Finally before the exception
-                        ' leaves.
-                        Throw New ApplicationException("Unable to extract index field name.", ex)
-                    Finally
-                        oDataReader.MoveNextRow()
+                        sValue = oDataReader.GetFieldValue(0).ToString()
+                        ' Long values are stored split: the base column plus an extension from
+                        ' the left-joined long table. If the extension cannot be read, the
+                        ' base value alone is kept.
+                        Try : sValue &= oDataReader.GetFieldValue(2).ToString() : Catch ex As Exception : End Try
+                        oIndexField.Value = sValue
+                    Catch
+                        oIndexField.Value = ""
                     End Try
-                End While
-            Catch ex As Exception
-                Throw
-            Finally
-                oDataReader.CloseReader()
-            End Try
-        Loop While oDataReader.IsEOF = False
+                    Try : oIndexField.DocumentID = Integer.Parse(oDataReader.GetFieldValue(3).ToString()) : Catch ex As Exception : End Try
+                    Try : oIndexField.FolderID = Integer.Parse(oDataReader.GetFieldValue(4).ToString()) : Catch ex As Exception : End Try
+                    IndexFields.Add(oIndexField)
+                Catch ex As Exception
+                    ' Any failure on a row aborts the read. The cause is kept as the inner
+                    ' exception, and the reader still advances in Finally before the exception
+                    ' leaves.
+                    Throw New ApplicationException("Unable to extract index field name.", ex)
+                Finally
+                    oDataReader.MoveNextRow()
+                End Try
+            End While
+        Catch ex As Exception
+            Throw
+        Finally
+            oDataReader.CloseReader()
+        End Try
         oDataReader = Nothing
     End Sub
 
