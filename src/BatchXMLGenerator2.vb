@@ -415,13 +415,8 @@ Module BatchXMLGenerator2
 
     End Sub
 
-    Private Class DocumentElementClass
-        Public DocumentID As Integer
-        Public FormTypeName As String
-    End Class
     Private Function GetDocumentsElement(Optional ByVal FolderID As Integer = 0) As XmlElement
         My.Application.LogFuncEntry("GetDocumentsElement")
-        Dim DocumentIDs As New List(Of DocumentElementClass)
         Dim oDocumentsElement As XmlElement = oXMLDoc.CreateElement("Documents")
         For Each oKfxDoc As XPDocument In Documents
             If oKfxDoc.FolderID = FolderID Then
